@@ -39,13 +39,16 @@ Public Class Form1
 
         Try
             While 1 <> 0
-                Dim received As Integer = mcastSocket.ReceiveFrom(bytes, tempRemoteEP)
-                Dim port As Integer
-                Dim ipAddress As System.Net.IPAddress
-                ipAddress = CType(tempRemoteEP, System.Net.IPEndPoint).Address
-                If TryGetPort(bytes, received, port) Then
-                    TCPThread(ipAddress, port)
-                End If
+                Try
+                    Dim received As Integer = mcastSocket.ReceiveFrom(bytes, tempRemoteEP)
+                    Dim port As Integer
+                    Dim ipAddress As System.Net.IPAddress
+                    ipAddress = CType(tempRemoteEP, System.Net.IPEndPoint).Address
+                    If TryGetPort(bytes, received, port) Then
+                        TCPThread(ipAddress, port)
+                    End If
+                Catch ex As System.Net.Sockets.SocketException
+                End Try
             End While
         Catch ex As System.Exception
         End Try
@@ -75,13 +78,21 @@ Public Class Form1
             networkStream = tcpClient.GetStream()
             Dim sendBytes As [Byte]() = System.Text.Encoding.ASCII.GetBytes("Message received")
             networkStream.Write(sendBytes, 0, sendBytes.Length)
-            networkStream.Read(receivedByteArray, 0, receivedByteArray.Length)
-            SMSMessage = System.Text.Encoding.ASCII.GetString(receivedByteArray)
+            Dim received As Integer = 0
+            Dim count As Integer
+            Do
+                count = networkStream.Read(receivedByteArray, received, receivedByteArray.Length - received)
+                received += count
+            Loop While count > 0 AndAlso received < receivedByteArray.Length
+            SMSMessage = System.Text.Encoding.ASCII.GetString(receivedByteArray, 0, received)
             networkStream.Close()
             Me.Invoke(SMSdel, SMSMessage)
         Catch ex As Exception
             If Not networkStream Is Nothing Then
                 networkStream.Close()
+            End If
+            If Not tcpClient Is Nothing Then
+                tcpClient.Close()
             End If
         End Try
 
@@ -157,6 +168,7 @@ Public Class Form1
             Me.FormBorderStyle = FormBorderStyle.Sizable
             Me.Timer1.Enabled = False
             Me.ProgressBar1.Visible = False
+            t1.IsBackground = True
             t1.Start()
         End If
 

@@ -18,6 +18,17 @@ Public Class Form1Tests
         OnForm(Sub(form)
                    StartListening(form)
                    Assert.Equal("Message received", Announce(form, "See you at noon"))
+                   ' A text that reaches the program in two parts is shown whole.
+                   Dim phone As New TcpListener(IPAddress.Loopback, 0)
+                   phone.Start()
+                   Task.Run(Sub() form.TCPThread(IPAddress.Loopback, CType(phone.LocalEndpoint, IPEndPoint).Port))
+                   Using client As TcpClient = phone.AcceptTcpClient()
+                       client.GetStream().Write(Encoding.ASCII.GetBytes("Lunch "), 0, 6)
+                       Thread.Sleep(300)
+                       client.GetStream().Write(Encoding.ASCII.GetBytes("at one"), 0, 6)
+                   End Using
+                   phone.Stop()
+                   Assert.True(WaitFor(Function() Labels(form).Any(Function(label) label.Text = "Lunch at one")))
                End Sub)
     End Sub
 
@@ -82,7 +93,7 @@ Public Class Form1Tests
     ' The phone stand-in announces itself and sends the text; returns what the program wrote to the phone.
     Private Shared Function Announce(ByVal form As Form1, ByVal text As String) As String
         Dim sending As Task(Of String) = Task.Run(Function() Phone.Send(text, "127.0.0.1"))
-        Assert.True(WaitFor(Function() sending.IsCompleted AndAlso Labels(form).Any(Function(label) label.Text.TrimEnd(ControlChars.NullChar) = text)))
+        Assert.True(WaitFor(Function() sending.IsCompleted AndAlso Labels(form).Any(Function(label) label.Text = text)))
         Return sending.Result
     End Function
 
