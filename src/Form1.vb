@@ -20,7 +20,7 @@ Public Class Form1
 
     Public Sub DataGramThread()
 
-        Dim bBlock As Integer = 4446
+        Dim udpPort As Integer = 4446
         Dim bytes(99) As [Byte]
 
         mcastSocket = New System.Net.Sockets.Socket( _
@@ -28,7 +28,7 @@ Public Class Form1
                 System.Net.Sockets.SocketType.Dgram, _
                 System.Net.Sockets.ProtocolType.Udp)
 
-        Dim iep As System.Net.EndPoint = New System.Net.IPEndPoint(System.Net.IPAddress.Any, bBlock)
+        Dim iep As System.Net.EndPoint = New System.Net.IPEndPoint(System.Net.IPAddress.Any, udpPort)
         mcastSocket.Bind(iep)
 
         Dim mcastAddress As System.Net.IPAddress = System.Net.IPAddress.Parse("224.0.0.1")
@@ -115,22 +115,22 @@ Public Class Form1
         BlockGraphics = objLabelBlock.CreateGraphics()
         SmsGraphics = objLabelSms.CreateGraphics()
 
-        b += 1
+        messageCount += 1
         objLabelBlock.Font = New Font("Arial", 20)
-        objLabelBlock.Text = "Message " & b
-        objLabelBlock.Location = New Point(15, a)
+        objLabelBlock.Text = "Message " & messageCount
+        objLabelBlock.Location = New Point(15, nextLabelTop)
         Dim blockSize As Size = BlockGraphics.MeasureString(objLabelBlock.Text, objLabelBlock.Font).ToSize
         objLabelBlock.ClientSize = New Size(blockSize.Width + 10, blockSize.Height + 10)
         Me.Controls.Add(objLabelBlock)
         BlockGraphics.Dispose()
         nextinc = objLabelBlock.Height
-        a = nextinc + a
+        nextLabelTop = nextinc + nextLabelTop
 
         ' display Sms message
         objLabelSms.Font = New Font("Arial", 20)
         objLabelSms.Text = SMSmessage
         objLabelSms.BackColor = Color.FromName("white")
-        objLabelSms.Location = New Point(0, a)
+        objLabelSms.Location = New Point(0, nextLabelTop)
         SmsFullSize = SmsGraphics.MeasureString(objLabelSms.Text, objLabelSms.Font).ToSize
         If SmsFullSize.Width + 1 > ScreenWidth Then
             NumberOfCR = SmsFullSize.Width / ScreenWidth
@@ -142,7 +142,7 @@ Public Class Form1
         SmsGraphics.Dispose()
 
         nextinc = objLabelSms.Height
-        a = nextinc + a
+        nextLabelTop = nextinc + nextLabelTop
 
     End Sub
 
@@ -155,8 +155,8 @@ Public Class Form1
 
     End Sub
 
-    Dim b As Integer
-    Dim a As Integer
+    Dim messageCount As Integer
+    Dim nextLabelTop As Integer
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
 
