@@ -100,8 +100,6 @@ Public Class Form1
 
     Public Sub DisplaySMS(ByVal SMSmessage As String)
 
-        Dim nextinc As Integer
-
         Dim objLabelBlock As New Label
         Dim objLabelSms As New Label
 
@@ -123,8 +121,7 @@ Public Class Form1
         objLabelBlock.ClientSize = New Size(blockSize.Width + 10, blockSize.Height + 10)
         Me.Controls.Add(objLabelBlock)
         BlockGraphics.Dispose()
-        nextinc = objLabelBlock.Height
-        nextLabelTop = nextinc + nextLabelTop
+        nextLabelTop += objLabelBlock.Height
 
         ' display Sms message
         objLabelSms.Font = New Font("Arial", 20)
@@ -141,8 +138,7 @@ Public Class Form1
         Me.Controls.Add(objLabelSms)
         SmsGraphics.Dispose()
 
-        nextinc = objLabelSms.Height
-        nextLabelTop = nextinc + nextLabelTop
+        nextLabelTop += objLabelSms.Height
 
     End Sub
 
