@@ -158,7 +158,7 @@ Public Class Form1
 
         Dim t1 As New System.Threading.Thread(AddressOf Me.DataGramThread)
         ProgressBar1.Value = ProgressBar1.Value + 1
-        If ProgressBar1.Value = 10 Then
+        If ProgressBar1.Value = ProgressBar1.Maximum Then
             Me.WindowState = FormWindowState.Maximized
             Me.BackgroundImage = Nothing
             Me.FormBorderStyle = FormBorderStyle.Sizable
